@@ -121,11 +121,11 @@ Public Class WarehouseProGetCurrencyRates
                 Case StartTypes.Interval
                     Call GetCurrencies()
                 Case StartTypes.Daily
-                    If Date.Now.ToString("HH:mm:ss") = TimeToSendData.ToString("HH:mm:ss") Then
+                    If Date.Now.ToString("HH:mm:ss") = TimeToGetData.ToString("HH:mm:ss") Then
                         Call GetCurrencies()
                     End If
                 Case StartTypes.Manual
-                    If Date.Now.ToString("dd/MM/yyyy HH:mm:ss") = TimeToSendData.ToString("dd/MM/yyyy HH:mm:ss") Then
+                    If Date.Now.ToString("dd/MM/yyyy HH:mm:ss") = TimeToGetData.ToString("dd/MM/yyyy HH:mm:ss") Then
                         Call GetCurrencies()
                     End If
             End Select
