@@ -102,7 +102,7 @@ Public Class WarehouseProGetCurrencyRates
         MyBase.SetCulture()
         WHProInit(True)
         Me.AssemblyVersion = System.Reflection.Assembly.GetExecutingAssembly.GetName.ToString
-        Me.FileTypes = New List(Of FileTypes)() From {FileTypes.PlainText}
+        Me.FileTypes = New List(Of FileTypes)() From {TelbebexUtilityCenter.FileTypes.PlainText}
 
         GlobalTranslateManager(ToString).en.Remove("BoolOption0")
         GlobalTranslateManager(ToString).en.Add("BoolOption0", "1/x")
