@@ -297,7 +297,7 @@ Public Class WarehouseProGetCurrencyRates
                                 sql1 = "INSERT INTO currencieshistory (CurrencyID,ExchangeRate,[Date],UserID) VALUES (" & Currency_From_Pro.Tables(0).Rows(i).Item(0) & "," & 1 / (Central_Bank.Tables(0).Rows(y).Item(5) / Central_Bank.Tables(0).Rows(y).Item(3)) & ",'" & Format(Now(), "dd.MM.yyyy") & "',1)"
                                 GlobalData.WHPro.dbApp.ExecuteNonQuery(sql1)
                             End If
-                            sql = "UPDATE currencies SET ExchangeRate = " & 1 / CDbl(Central_Bank.Tables(0).Rows(y).Item(5)) & _
+                            sql = "UPDATE currencies SET ExchangeRate = " & 1 / (Central_Bank.Tables(0).Rows(y).Item(5) / Central_Bank.Tables(0).Rows(y).Item(3)) & _
                             "  WHERE ID = " & Currency_From_Pro.Tables(0).Rows(i).Item(0).ToString & ""
                             GlobalData.WHPro.dbApp.ExecuteNonQuery(sql)
                         End If
@@ -325,7 +325,7 @@ Public Class WarehouseProGetCurrencyRates
                                 sql2 = "INSERT INTO currencieshistory (CurrencyID,ExchangeRate,[Date],UserID) VALUES (" & Currency_From_Pro.Tables(0).Rows(i).Item(0) & "," & Central_Bank.Tables(0).Rows(y).Item(5) / Central_Bank.Tables(0).Rows(y).Item(3) & ",'" & Format(Now(), "dd.MM.yyyy") & "',1)"
                                 GlobalData.WHPro.dbApp.ExecuteNonQuery(sql2)
                             End If
-                            sql = "UPDATE currencies SET ExchangeRate = " & CDbl(Central_Bank.Tables(0).Rows(y).Item(5)) & _
+                            sql = "UPDATE currencies SET ExchangeRate = " & Central_Bank.Tables(0).Rows(y).Item(5) / Central_Bank.Tables(0).Rows(y).Item(3) & _
                             "  WHERE ID = " & Currency_From_Pro.Tables(0).Rows(i).Item(0).ToString & ""
                             GlobalData.WHPro.dbApp.ExecuteNonQuery(sql)
                         End If
