@@ -163,11 +163,11 @@ Public Class WarehouseProGetCurrencyRates
                 For i As Integer = 1 To Currency_From_Pro.Tables(0).Rows.Count - 1
                     For y As Integer = 0 To Central_Bank.Tables(1).Rows.Count - 1
                         If Currency_From_Pro.Tables(0).Rows(i).Item(1) = Central_Bank.Tables(1).Rows(y).Item(1) Then
-                            If CDbl(GlobalData.WHPro.dbApp.ExecuteScalar("SELECT ExchangeRate FROM currencies WHERE ID=" & Currency_From_Pro.Tables(0).Rows(i).Item(0))) <> (Central_Bank.Tables(1).Rows(y).Item(4) / Central_Bank.Tables(1).Rows(y).Item(2)) Then
-                                sql1 = "INSERT INTO currencieshistory (CurrencyID,ExchangeRate,[Date],UserID) VALUES (" & Currency_From_Pro.Tables(0).Rows(i).Item(0) & "," & 1 / (CDbl(Replace(Central_Bank.Tables(1).Rows(y).Item(4).ToString, ",", ".")) / Central_Bank.Tables(1).Rows(y).Item(2)) & ",'" & Format(Now(), "dd.MM.yyyy") & "',1)"
+                            If CDbl(GlobalData.WHPro.dbApp.ExecuteScalar("SELECT ExchangeRate FROM currencies WHERE ID=" & Currency_From_Pro.Tables(0).Rows(i).Item(0))) <> 1 / (Double.Parse(Replace(Central_Bank.Tables(1).Rows(y).Item(4).ToString, ",", "."), CultureInfo.InvariantCulture) / Central_Bank.Tables(1).Rows(y).Item(2)) Then
+                                sql1 = "INSERT INTO currencieshistory (CurrencyID,ExchangeRate,[Date],UserID) VALUES (" & Currency_From_Pro.Tables(0).Rows(i).Item(0) & "," & Str(1 / (Double.Parse(Replace(Central_Bank.Tables(1).Rows(y).Item(4).ToString, ",", "."), CultureInfo.InvariantCulture) / Central_Bank.Tables(1).Rows(y).Item(2))) & ",'" & Format(Now(), "dd.MM.yyyy") & "',1)"
                                 GlobalData.WHPro.dbApp.ExecuteNonQuery(sql1)
                             End If
-                            sql = "UPDATE currencies SET ExchangeRate = " & 1 / (CDbl(Replace(Central_Bank.Tables(1).Rows(y).Item(4).ToString, ",", ".")) / Central_Bank.Tables(1).Rows(y).Item(2)) & _
+                            sql = "UPDATE currencies SET ExchangeRate = " & Str(1 / (Double.Parse(Replace(Central_Bank.Tables(1).Rows(y).Item(4).ToString, ",", "."), CultureInfo.InvariantCulture) / Central_Bank.Tables(1).Rows(y).Item(2))) & _
                             "  WHERE ID = " & Currency_From_Pro.Tables(0).Rows(i).Item(0).ToString & ""
                             GlobalData.WHPro.dbApp.ExecuteNonQuery(sql)
                         End If
@@ -182,11 +182,11 @@ Public Class WarehouseProGetCurrencyRates
                 For i As Integer = 1 To Currency_From_Pro.Tables(0).Rows.Count - 1
                     For y As Integer = 0 To Central_Bank.Tables(1).Rows.Count - 1
                         If Currency_From_Pro.Tables(0).Rows(i).Item(1) = Central_Bank.Tables(1).Rows(y).Item(1) Then
-                            If CDbl(GlobalData.WHPro.dbApp.ExecuteScalar("SELECT ExchangeRate FROM currencies WHERE ID=" & Currency_From_Pro.Tables(0).Rows(i).Item(0))) <> (Central_Bank.Tables(1).Rows(y).Item(4) / Central_Bank.Tables(1).Rows(y).Item(2)) Then
-                                sql1 = "INSERT INTO currencieshistory (CurrencyID,ExchangeRate,[Date],UserID) VALUES (" & Currency_From_Pro.Tables(0).Rows(i).Item(0) & "," & (CDbl(Replace(Central_Bank.Tables(1).Rows(y).Item(4).ToString, ",", ".")) / Central_Bank.Tables(1).Rows(y).Item(2)) & ",'" & Format(Now(), "dd.MM.yyyy") & "',1)"
+                            If CDbl(GlobalData.WHPro.dbApp.ExecuteScalar("SELECT ExchangeRate FROM currencies WHERE ID=" & Currency_From_Pro.Tables(0).Rows(i).Item(0))) <> (Double.Parse(Replace(Central_Bank.Tables(1).Rows(y).Item(4).ToString, ",", "."), CultureInfo.InvariantCulture) / Central_Bank.Tables(1).Rows(y).Item(2)) Then
+                                sql1 = "INSERT INTO currencieshistory (CurrencyID,ExchangeRate,[Date],UserID) VALUES (" & Currency_From_Pro.Tables(0).Rows(i).Item(0) & "," & Str(Double.Parse(Replace(Central_Bank.Tables(1).Rows(y).Item(4).ToString, ",", "."), CultureInfo.InvariantCulture) / Central_Bank.Tables(1).Rows(y).Item(2)) & ",'" & Format(Now(), "dd.MM.yyyy") & "',1)"
                                 GlobalData.WHPro.dbApp.ExecuteNonQuery(sql1)
                             End If
-                            sql = "UPDATE currencies SET ExchangeRate = " & (CDbl(Replace(Central_Bank.Tables(1).Rows(y).Item(4).ToString, ",", ".")) / Central_Bank.Tables(1).Rows(y).Item(2)) & _
+                            sql = "UPDATE currencies SET ExchangeRate = " & Str(Double.Parse(Replace(Central_Bank.Tables(1).Rows(y).Item(4).ToString, ",", "."), CultureInfo.InvariantCulture) / Central_Bank.Tables(1).Rows(y).Item(2)) & _
                             "  WHERE ID = " & Currency_From_Pro.Tables(0).Rows(i).Item(0).ToString & ""
                             GlobalData.WHPro.dbApp.ExecuteNonQuery(sql)
                         End If
@@ -223,11 +223,11 @@ Public Class WarehouseProGetCurrencyRates
                 For i As Integer = 1 To Currency_From_Pro.Tables(0).Rows.Count - 1
                     For y As Integer = 0 To Central_Bank.Tables(1).Rows.Count - 1
                         If Currency_From_Pro.Tables(0).Rows(i).Item(1) = Central_Bank.Tables(1).Rows(y).Item(1) Then
-                            If CDbl(GlobalData.WHPro.dbApp.ExecuteScalar("SELECT ExchangeRate FROM currencies WHERE ID=" & Currency_From_Pro.Tables(0).Rows(i).Item(0))) <> (Central_Bank.Tables(1).Rows(y).Item(4) / Central_Bank.Tables(1).Rows(y).Item(2)) Then
-                                sql1 = "INSERT INTO currencieshistory (CurrencyID,ExchangeRate,[Date],UserID) VALUES (" & Currency_From_Pro.Tables(0).Rows(i).Item(0) & "," & 1 / (CDbl(Replace(Central_Bank.Tables(1).Rows(y).Item(4).ToString, ",", ".")) / Central_Bank.Tables(1).Rows(y).Item(2)) & ",'" & Format(Now(), "dd.MM.yyyy") & "',1)"
+                            If CDbl(GlobalData.WHPro.dbApp.ExecuteScalar("SELECT ExchangeRate FROM currencies WHERE ID=" & Currency_From_Pro.Tables(0).Rows(i).Item(0))) <> 1 / (Double.Parse(Replace(Central_Bank.Tables(1).Rows(y).Item(4).ToString, ",", "."), CultureInfo.InvariantCulture) / Central_Bank.Tables(1).Rows(y).Item(2)) Then
+                                sql1 = "INSERT INTO currencieshistory (CurrencyID,ExchangeRate,[Date],UserID) VALUES (" & Currency_From_Pro.Tables(0).Rows(i).Item(0) & "," & Str(1 / (Double.Parse(Replace(Central_Bank.Tables(1).Rows(y).Item(4).ToString, ",", "."), CultureInfo.InvariantCulture) / Central_Bank.Tables(1).Rows(y).Item(2))) & ",'" & Format(Now(), "dd.MM.yyyy") & "',1)"
                                 GlobalData.WHPro.dbApp.ExecuteNonQuery(sql1)
                             End If
-                            sql = "UPDATE currencies SET ExchangeRate = " & 1 / (CDbl(Replace(Central_Bank.Tables(1).Rows(y).Item(4).ToString, ",", ".")) / Central_Bank.Tables(1).Rows(y).Item(2)) & _
+                            sql = "UPDATE currencies SET ExchangeRate = " & Str(1 / (Double.Parse(Replace(Central_Bank.Tables(1).Rows(y).Item(4).ToString, ",", "."), CultureInfo.InvariantCulture) / Central_Bank.Tables(1).Rows(y).Item(2))) & _
                             "  WHERE ID = " & Currency_From_Pro.Tables(0).Rows(i).Item(0).ToString & ""
                             GlobalData.WHPro.dbApp.ExecuteNonQuery(sql)
                         End If
@@ -242,11 +242,11 @@ Public Class WarehouseProGetCurrencyRates
                 For i As Integer = 1 To Currency_From_Pro.Tables(0).Rows.Count - 1
                     For y As Integer = 0 To Central_Bank.Tables(1).Rows.Count - 1
                         If Currency_From_Pro.Tables(0).Rows(i).Item(1) = Central_Bank.Tables(1).Rows(y).Item(1) Then
-                            If CDbl(GlobalData.WHPro.dbApp.ExecuteScalar("SELECT ExchangeRate FROM currencies WHERE ID=" & Currency_From_Pro.Tables(0).Rows(i).Item(0))) <> (Central_Bank.Tables(1).Rows(y).Item(4) / Central_Bank.Tables(1).Rows(y).Item(2)) Then
-                                sql1 = "INSERT INTO currencieshistory (CurrencyID,ExchangeRate,[Date],UserID) VALUES (" & Currency_From_Pro.Tables(0).Rows(i).Item(0) & "," & (CDbl(Replace(Central_Bank.Tables(1).Rows(y).Item(4).ToString, ",", ".")) / Central_Bank.Tables(1).Rows(y).Item(2)) & ",'" & Format(Now(), "dd.MM.yyyy") & "',1)"
+                            If CDbl(GlobalData.WHPro.dbApp.ExecuteScalar("SELECT ExchangeRate FROM currencies WHERE ID=" & Currency_From_Pro.Tables(0).Rows(i).Item(0))) <> (Double.Parse(Replace(Central_Bank.Tables(1).Rows(y).Item(4).ToString, ",", "."), CultureInfo.InvariantCulture) / Central_Bank.Tables(1).Rows(y).Item(2)) Then
+                                sql1 = "INSERT INTO currencieshistory (CurrencyID,ExchangeRate,[Date],UserID) VALUES (" & Currency_From_Pro.Tables(0).Rows(i).Item(0) & "," & Str(Double.Parse(Replace(Central_Bank.Tables(1).Rows(y).Item(4).ToString, ",", "."), CultureInfo.InvariantCulture) / Central_Bank.Tables(1).Rows(y).Item(2)) & ",'" & Format(Now(), "dd.MM.yyyy") & "',1)"
                                 GlobalData.WHPro.dbApp.ExecuteNonQuery(sql1)
                             End If
-                            sql = "UPDATE currencies SET ExchangeRate = " & (CDbl(Replace(Central_Bank.Tables(1).Rows(y).Item(4).ToString, ",", ".")) / Central_Bank.Tables(1).Rows(y).Item(2)) & _
+                            sql = "UPDATE currencies SET ExchangeRate = " & Str(Double.Parse(Replace(Central_Bank.Tables(1).Rows(y).Item(4).ToString, ",", "."), CultureInfo.InvariantCulture) / Central_Bank.Tables(1).Rows(y).Item(2)) & _
                             "  WHERE ID = " & Currency_From_Pro.Tables(0).Rows(i).Item(0).ToString & ""
                             GlobalData.WHPro.dbApp.ExecuteNonQuery(sql)
                         End If
@@ -283,21 +283,21 @@ Public Class WarehouseProGetCurrencyRates
             Try
                 For i As Integer = 1 To Currency_From_Pro.Tables(0).Rows.Count - 1
                     If Currency_From_Pro.Tables(0).Rows(i).Item(1) = "EUR" Then
-                        If CDbl(GlobalData.WHPro.dbApp.ExecuteScalar("SELECT ExchangeRate FROM currencies WHERE ID=" & Currency_From_Pro.Tables(0).Rows(i).Item(0))) <> 1.95583 Then
-                            sql1 = "INSERT INTO currencieshistory (CurrencyID,ExchangeRate,[Date],UserID) VALUES (" & Currency_From_Pro.Tables(0).Rows(i).Item(0) & "," & 0.5112918811962185 & ",'" & Format(Now(), "dd.MM.yyyy") & "',1)"
+                        If CDbl(GlobalData.WHPro.dbApp.ExecuteScalar("SELECT ExchangeRate FROM currencies WHERE ID=" & Currency_From_Pro.Tables(0).Rows(i).Item(0))) <> 0.5112918811962185 Then
+                            sql1 = "INSERT INTO currencieshistory (CurrencyID,ExchangeRate,[Date],UserID) VALUES (" & Currency_From_Pro.Tables(0).Rows(i).Item(0) & "," & Str(0.5112918811962185) & ",'" & Format(Now(), "dd.MM.yyyy") & "',1)"
                             GlobalData.WHPro.dbApp.ExecuteNonQuery(sql1)
                         End If
-                        sql = "UPDATE currencies SET ExchangeRate = " & 0.5112918811962185 & _
+                        sql = "UPDATE currencies SET ExchangeRate = " & Str(0.5112918811962185) & _
                         "  WHERE ID = " & Currency_From_Pro.Tables(0).Rows(i).Item(0).ToString & ""
                         GlobalData.WHPro.dbApp.ExecuteNonQuery(sql)
                     End If
                     For y As Integer = 0 To Central_Bank.Tables(0).Rows.Count - 1
                         If Currency_From_Pro.Tables(0).Rows(i).Item(1) = Central_Bank.Tables(0).Rows(y).Item(2) Then
-                            If CDbl(GlobalData.WHPro.dbApp.ExecuteScalar("SELECT ExchangeRate FROM currencies WHERE ID=" & Currency_From_Pro.Tables(0).Rows(i).Item(0))) <> (Central_Bank.Tables(0).Rows(y).Item(5) / Central_Bank.Tables(0).Rows(y).Item(3)) Then
-                                sql1 = "INSERT INTO currencieshistory (CurrencyID,ExchangeRate,[Date],UserID) VALUES (" & Currency_From_Pro.Tables(0).Rows(i).Item(0) & "," & 1 / (Central_Bank.Tables(0).Rows(y).Item(5) / Central_Bank.Tables(0).Rows(y).Item(3)) & ",'" & Format(Now(), "dd.MM.yyyy") & "',1)"
+                            If CDbl(GlobalData.WHPro.dbApp.ExecuteScalar("SELECT ExchangeRate FROM currencies WHERE ID=" & Currency_From_Pro.Tables(0).Rows(i).Item(0))) <> 1 / (Double.Parse(Central_Bank.Tables(0).Rows(y).Item(5).ToString, CultureInfo.InvariantCulture) / Central_Bank.Tables(0).Rows(y).Item(3)) Then
+                                sql1 = "INSERT INTO currencieshistory (CurrencyID,ExchangeRate,[Date],UserID) VALUES (" & Currency_From_Pro.Tables(0).Rows(i).Item(0) & "," & Str(1 / (Double.Parse(Central_Bank.Tables(0).Rows(y).Item(5).ToString, CultureInfo.InvariantCulture) / Central_Bank.Tables(0).Rows(y).Item(3))) & ",'" & Format(Now(), "dd.MM.yyyy") & "',1)"
                                 GlobalData.WHPro.dbApp.ExecuteNonQuery(sql1)
                             End If
-                            sql = "UPDATE currencies SET ExchangeRate = " & 1 / (Central_Bank.Tables(0).Rows(y).Item(5) / Central_Bank.Tables(0).Rows(y).Item(3)) & _
+                            sql = "UPDATE currencies SET ExchangeRate = " & Str(1 / (Double.Parse(Central_Bank.Tables(0).Rows(y).Item(5).ToString, CultureInfo.InvariantCulture) / Central_Bank.Tables(0).Rows(y).Item(3))) & _
                             "  WHERE ID = " & Currency_From_Pro.Tables(0).Rows(i).Item(0).ToString & ""
                             GlobalData.WHPro.dbApp.ExecuteNonQuery(sql)
                         End If
@@ -312,20 +312,20 @@ Public Class WarehouseProGetCurrencyRates
                 For i As Integer = 1 To Currency_From_Pro.Tables(0).Rows.Count - 1
                     If Currency_From_Pro.Tables(0).Rows(i).Item(1) = "EUR" Then
                         If CDbl(GlobalData.WHPro.dbApp.ExecuteScalar("SELECT ExchangeRate FROM currencies WHERE ID=" & Currency_From_Pro.Tables(0).Rows(i).Item(0))) <> 1.95583 Then
-                            sql2 = "INSERT INTO currencieshistory (CurrencyID,ExchangeRate,[Date],UserID) VALUES (" & Currency_From_Pro.Tables(0).Rows(i).Item(0) & "," & 1.95583 & ",'" & Format(Now(), "dd.MM.yyyy") & "',1)"
+                            sql2 = "INSERT INTO currencieshistory (CurrencyID,ExchangeRate,[Date],UserID) VALUES (" & Currency_From_Pro.Tables(0).Rows(i).Item(0) & "," & Str(1.95583) & ",'" & Format(Now(), "dd.MM.yyyy") & "',1)"
                             GlobalData.WHPro.dbApp.ExecuteNonQuery(sql2)
                         End If
-                        sql = "UPDATE currencies SET ExchangeRate = " & 1.95583 & _
+                        sql = "UPDATE currencies SET ExchangeRate = " & Str(1.95583) & _
                         "  WHERE ID = " & Currency_From_Pro.Tables(0).Rows(i).Item(0).ToString & ""
                         GlobalData.WHPro.dbApp.ExecuteNonQuery(sql)
                     End If
                     For y As Integer = 0 To Central_Bank.Tables(0).Rows.Count - 1
                         If Currency_From_Pro.Tables(0).Rows(i).Item(1) = Central_Bank.Tables(0).Rows(y).Item(2) Then
-                            If CDbl(GlobalData.WHPro.dbApp.ExecuteScalar("SELECT ExchangeRate FROM currencies WHERE ID=" & Currency_From_Pro.Tables(0).Rows(i).Item(0))) <> (Central_Bank.Tables(0).Rows(y).Item(5) / Central_Bank.Tables(0).Rows(y).Item(3)) Then
-                                sql2 = "INSERT INTO currencieshistory (CurrencyID,ExchangeRate,[Date],UserID) VALUES (" & Currency_From_Pro.Tables(0).Rows(i).Item(0) & "," & Central_Bank.Tables(0).Rows(y).Item(5) / Central_Bank.Tables(0).Rows(y).Item(3) & ",'" & Format(Now(), "dd.MM.yyyy") & "',1)"
+                            If CDbl(GlobalData.WHPro.dbApp.ExecuteScalar("SELECT ExchangeRate FROM currencies WHERE ID=" & Currency_From_Pro.Tables(0).Rows(i).Item(0))) <> (Double.Parse(Central_Bank.Tables(0).Rows(y).Item(5).ToString, CultureInfo.InvariantCulture) / Central_Bank.Tables(0).Rows(y).Item(3)) Then
+                                sql2 = "INSERT INTO currencieshistory (CurrencyID,ExchangeRate,[Date],UserID) VALUES (" & Currency_From_Pro.Tables(0).Rows(i).Item(0) & "," & Str(Double.Parse(Central_Bank.Tables(0).Rows(y).Item(5).ToString, CultureInfo.InvariantCulture) / Central_Bank.Tables(0).Rows(y).Item(3)) & ",'" & Format(Now(), "dd.MM.yyyy") & "',1)"
                                 GlobalData.WHPro.dbApp.ExecuteNonQuery(sql2)
                             End If
-                            sql = "UPDATE currencies SET ExchangeRate = " & Central_Bank.Tables(0).Rows(y).Item(5) / Central_Bank.Tables(0).Rows(y).Item(3) & _
+                            sql = "UPDATE currencies SET ExchangeRate = " & Str(Double.Parse(Central_Bank.Tables(0).Rows(y).Item(5).ToString, CultureInfo.InvariantCulture) / Central_Bank.Tables(0).Rows(y).Item(3)) & _
                             "  WHERE ID = " & Currency_From_Pro.Tables(0).Rows(i).Item(0).ToString & ""
                             GlobalData.WHPro.dbApp.ExecuteNonQuery(sql)
                         End If
@@ -370,13 +370,13 @@ Public Class WarehouseProGetCurrencyRates
                             Else
                                 Multiplier = CShort(Central_Bank.Tables(3).Rows(y).Item(1))
                             End If
-                            If CDbl(GlobalData.WHPro.dbApp.ExecuteScalar("SELECT ExchangeRate FROM currencies WHERE ID=" & Currency_From_Pro.Tables(0).Rows(i).Item(0))) <> (Central_Bank.Tables(3).Rows(y).Item(2) / Multiplier) Then
-                                sql1 = "INSERT INTO currencieshistory (CurrencyID,ExchangeRate,[Date],UserID) VALUES (" & Currency_From_Pro.Tables(0).Rows(i).Item(0) & "," & 1 / (Central_Bank.Tables(3).Rows(y).Item(2) / Multiplier) & ",'" & Format(Now(), "dd.MM.yyyy") & "',1)"
+                            If CDbl(GlobalData.WHPro.dbApp.ExecuteScalar("SELECT ExchangeRate FROM currencies WHERE ID=" & Currency_From_Pro.Tables(0).Rows(i).Item(0))) <> 1 / (Double.Parse(Central_Bank.Tables(3).Rows(y).Item(2).ToString, CultureInfo.InvariantCulture) / Multiplier) Then
+                                sql1 = "INSERT INTO currencieshistory (CurrencyID,ExchangeRate,[Date],UserID) VALUES (" & Currency_From_Pro.Tables(0).Rows(i).Item(0) & "," & Str(1 / (Double.Parse(Central_Bank.Tables(3).Rows(y).Item(2).ToString, CultureInfo.InvariantCulture) / Multiplier)) & ",'" & Format(Now(), "dd.MM.yyyy") & "',1)"
                                 GlobalData.WHPro.dbApp.ExecuteNonQuery(sql1)
 
                             End If
 
-                            sql = "UPDATE currencies SET ExchangeRate = " & 1 / CDbl(Central_Bank.Tables(3).Rows(y).Item(2) / Multiplier) & _
+                            sql = "UPDATE currencies SET ExchangeRate = " & Str(1 / CDbl(Double.Parse(Central_Bank.Tables(3).Rows(y).Item(2).ToString, CultureInfo.InvariantCulture) / Multiplier)) & _
                             "  WHERE ID = " & Currency_From_Pro.Tables(0).Rows(i).Item(0).ToString & ""
                             GlobalData.WHPro.dbApp.ExecuteNonQuery(sql)
                         End If
@@ -398,13 +398,13 @@ Public Class WarehouseProGetCurrencyRates
                             Else
                                 Multiplier = CShort(Central_Bank.Tables(3).Rows(y).Item(1))
                             End If
-                            If CDbl(GlobalData.WHPro.dbApp.ExecuteScalar("SELECT ExchangeRate FROM currencies WHERE ID=" & Currency_From_Pro.Tables(0).Rows(i).Item(0))) <> (Central_Bank.Tables(3).Rows(y).Item(2) / Multiplier) Then
-                                sql1 = "INSERT INTO currencieshistory (CurrencyID,ExchangeRate,[Date],UserID) VALUES (" & Currency_From_Pro.Tables(0).Rows(i).Item(0) & "," & (Central_Bank.Tables(3).Rows(y).Item(2) / Multiplier) & ",'" & Format(Now(), "dd.MM.yyyy") & "',1)"
+                            If CDbl(GlobalData.WHPro.dbApp.ExecuteScalar("SELECT ExchangeRate FROM currencies WHERE ID=" & Currency_From_Pro.Tables(0).Rows(i).Item(0))) <> (Double.Parse(Central_Bank.Tables(3).Rows(y).Item(2).ToString, CultureInfo.InvariantCulture) / Multiplier) Then
+                                sql1 = "INSERT INTO currencieshistory (CurrencyID,ExchangeRate,[Date],UserID) VALUES (" & Currency_From_Pro.Tables(0).Rows(i).Item(0) & "," & Str(Double.Parse(Central_Bank.Tables(3).Rows(y).Item(2).ToString, CultureInfo.InvariantCulture) / Multiplier) & ",'" & Format(Now(), "dd.MM.yyyy") & "',1)"
                                 GlobalData.WHPro.dbApp.ExecuteNonQuery(sql1)
 
                             End If
 
-                            sql = "UPDATE currencies SET ExchangeRate = " & CDbl(Central_Bank.Tables(3).Rows(y).Item(2) / Multiplier) & _
+                            sql = "UPDATE currencies SET ExchangeRate = " & Str(CDbl(Double.Parse(Central_Bank.Tables(3).Rows(y).Item(2).ToString, CultureInfo.InvariantCulture) / Multiplier)) & _
                             "  WHERE ID = " & Currency_From_Pro.Tables(0).Rows(i).Item(0).ToString & ""
                             GlobalData.WHPro.dbApp.ExecuteNonQuery(sql)
                         End If
@@ -426,7 +426,7 @@ Public Class WarehouseProGetCurrencyRates
         Dim sql1 As String
         Currency_From_Pro = GlobalData.WHPro.dbApp.ExecuteDataset("select * from currencies")
         Try
-            Central_Bank.ReadXml("http://www.nbrb.by/Services/XmlExRates.aspx?ondate=" & Date.Today.ToString("MM/dd/yyyy"))
+            Central_Bank.ReadXml("http://www.nbrb.by/Services/XmlExRates.aspx?ondate=" & Date.Today.ToString("MM/dd/yyyy", CultureInfo.InvariantCulture))
         Catch ex As Exception
             Me.ServerMessage = ErrorReadingFromCentralBank
             Exit Sub
@@ -441,11 +441,11 @@ Public Class WarehouseProGetCurrencyRates
                 For i As Integer = 1 To Currency_From_Pro.Tables(0).Rows.Count - 1
                     For y As Integer = 0 To Central_Bank.Tables(1).Rows.Count - 1
                         If Currency_From_Pro.Tables(0).Rows(i).Item(1) = Central_Bank.Tables(1).Rows(y).Item(1) Then
-                            If CDbl(GlobalData.WHPro.dbApp.ExecuteScalar("SELECT ExchangeRate FROM currencies WHERE ID=" & Currency_From_Pro.Tables(0).Rows(i).Item(0))) <> (Central_Bank.Tables(1).Rows(y).Item(4) / Central_Bank.Tables(1).Rows(y).Item(2)) Then
-                                sql1 = "INSERT INTO currencieshistory (CurrencyID,ExchangeRate,[Date],UserID) VALUES (" & Currency_From_Pro.Tables(0).Rows(i).Item(0) & "," & 1 / (CDbl(Replace(Central_Bank.Tables(1).Rows(y).Item(4).ToString, ",", ".")) / Central_Bank.Tables(1).Rows(y).Item(2)) & ",'" & Format(Now(), "dd.MM.yyyy") & "',1)"
+                            If CDbl(GlobalData.WHPro.dbApp.ExecuteScalar("SELECT ExchangeRate FROM currencies WHERE ID=" & Currency_From_Pro.Tables(0).Rows(i).Item(0))) <> 1 / (Double.Parse(Replace(Central_Bank.Tables(1).Rows(y).Item(4).ToString, ",", "."), CultureInfo.InvariantCulture) / Central_Bank.Tables(1).Rows(y).Item(2)) Then
+                                sql1 = "INSERT INTO currencieshistory (CurrencyID,ExchangeRate,[Date],UserID) VALUES (" & Currency_From_Pro.Tables(0).Rows(i).Item(0) & "," & Str(1 / (Double.Parse(Replace(Central_Bank.Tables(1).Rows(y).Item(4).ToString, ",", "."), CultureInfo.InvariantCulture) / Central_Bank.Tables(1).Rows(y).Item(2))) & ",'" & Format(Now(), "dd.MM.yyyy") & "',1)"
                                 GlobalData.WHPro.dbApp.ExecuteNonQuery(sql1)
                             End If
-                            sql = "UPDATE currencies SET ExchangeRate = " & 1 / (CDbl(Replace(Central_Bank.Tables(1).Rows(y).Item(4).ToString, ",", ".")) / Central_Bank.Tables(1).Rows(y).Item(2)) & _
+                            sql = "UPDATE currencies SET ExchangeRate = " & Str(1 / (Double.Parse(Replace(Central_Bank.Tables(1).Rows(y).Item(4).ToString, ",", "."), CultureInfo.InvariantCulture) / Central_Bank.Tables(1).Rows(y).Item(2))) & _
                             "  WHERE ID = " & Currency_From_Pro.Tables(0).Rows(i).Item(0).ToString & ""
                             GlobalData.WHPro.dbApp.ExecuteNonQuery(sql)
                         End If
@@ -460,11 +460,11 @@ Public Class WarehouseProGetCurrencyRates
                 For i As Integer = 1 To Currency_From_Pro.Tables(0).Rows.Count - 1
                     For y As Integer = 0 To Central_Bank.Tables(1).Rows.Count - 1
                         If Currency_From_Pro.Tables(0).Rows(i).Item(1) = Central_Bank.Tables(1).Rows(y).Item(1) Then
-                            If CDbl(GlobalData.WHPro.dbApp.ExecuteScalar("SELECT ExchangeRate FROM currencies WHERE ID=" & Currency_From_Pro.Tables(0).Rows(i).Item(0))) <> (Central_Bank.Tables(1).Rows(y).Item(4) / Central_Bank.Tables(1).Rows(y).Item(2)) Then
-                                sql1 = "INSERT INTO currencieshistory (CurrencyID,ExchangeRate,[Date],UserID) VALUES (" & Currency_From_Pro.Tables(0).Rows(i).Item(0) & "," & (CDbl(Replace(Central_Bank.Tables(1).Rows(y).Item(4).ToString, ",", ".")) / Central_Bank.Tables(1).Rows(y).Item(2)) & ",'" & Format(Now(), "dd.MM.yyyy") & "',1)"
+                            If CDbl(GlobalData.WHPro.dbApp.ExecuteScalar("SELECT ExchangeRate FROM currencies WHERE ID=" & Currency_From_Pro.Tables(0).Rows(i).Item(0))) <> (Double.Parse(Replace(Central_Bank.Tables(1).Rows(y).Item(4).ToString, ",", "."), CultureInfo.InvariantCulture) / Central_Bank.Tables(1).Rows(y).Item(2)) Then
+                                sql1 = "INSERT INTO currencieshistory (CurrencyID,ExchangeRate,[Date],UserID) VALUES (" & Currency_From_Pro.Tables(0).Rows(i).Item(0) & "," & Str(Double.Parse(Replace(Central_Bank.Tables(1).Rows(y).Item(4).ToString, ",", "."), CultureInfo.InvariantCulture) / Central_Bank.Tables(1).Rows(y).Item(2)) & ",'" & Format(Now(), "dd.MM.yyyy") & "',1)"
                                 GlobalData.WHPro.dbApp.ExecuteNonQuery(sql1)
                             End If
-                            sql = "UPDATE currencies SET ExchangeRate = " & (CDbl(Replace(Central_Bank.Tables(1).Rows(y).Item(4).ToString, ",", ".")) / Central_Bank.Tables(1).Rows(y).Item(2)) & _
+                            sql = "UPDATE currencies SET ExchangeRate = " & Str(Double.Parse(Replace(Central_Bank.Tables(1).Rows(y).Item(4).ToString, ",", "."), CultureInfo.InvariantCulture) / Central_Bank.Tables(1).Rows(y).Item(2)) & _
                             "  WHERE ID = " & Currency_From_Pro.Tables(0).Rows(i).Item(0).ToString & ""
                             GlobalData.WHPro.dbApp.ExecuteNonQuery(sql)
                         End If
@@ -501,11 +501,11 @@ Public Class WarehouseProGetCurrencyRates
                 For i As Integer = 1 To Currency_From_Pro.Tables(0).Rows.Count - 1
                     For y As Integer = 0 To Central_Bank.Tables(1).Rows.Count - 1
                         If Currency_From_Pro.Tables(0).Rows(i).Item(1) = Central_Bank.Tables(1).Rows(y).Item(1) Then
-                            If CDbl(GlobalData.WHPro.dbApp.ExecuteScalar("SELECT ExchangeRate FROM currencies WHERE ID=" & Currency_From_Pro.Tables(0).Rows(i).Item(0))) <> (Central_Bank.Tables(1).Rows(y).Item(2) / Central_Bank.Tables(1).Rows(y).Item(3)) Then
-                                sql1 = "INSERT INTO currencieshistory (CurrencyID,ExchangeRate,[Date],UserID) VALUES (" & Currency_From_Pro.Tables(0).Rows(i).Item(0) & "," & 1 / (CDbl(Replace(Central_Bank.Tables(1).Rows(y).Item(2).ToString, ",", ".")) / Central_Bank.Tables(1).Rows(y).Item(3)) & ",'" & Format(Now(), "dd.MM.yyyy") & "',1)"
+                            If CDbl(GlobalData.WHPro.dbApp.ExecuteScalar("SELECT ExchangeRate FROM currencies WHERE ID=" & Currency_From_Pro.Tables(0).Rows(i).Item(0))) <> 1 / (Double.Parse(Replace(Central_Bank.Tables(1).Rows(y).Item(2).ToString, ",", "."), CultureInfo.InvariantCulture) / Central_Bank.Tables(1).Rows(y).Item(3)) Then
+                                sql1 = "INSERT INTO currencieshistory (CurrencyID,ExchangeRate,[Date],UserID) VALUES (" & Currency_From_Pro.Tables(0).Rows(i).Item(0) & "," & Str(1 / (Double.Parse(Replace(Central_Bank.Tables(1).Rows(y).Item(2).ToString, ",", "."), CultureInfo.InvariantCulture) / Central_Bank.Tables(1).Rows(y).Item(3))) & ",'" & Format(Now(), "dd.MM.yyyy") & "',1)"
                                 GlobalData.WHPro.dbApp.ExecuteNonQuery(sql1)
                             End If
-                            sql = "UPDATE currencies SET ExchangeRate = " & 1 / (CDbl(Replace(Central_Bank.Tables(1).Rows(y).Item(2).ToString, ",", ".")) / Central_Bank.Tables(1).Rows(y).Item(3)) & _
+                            sql = "UPDATE currencies SET ExchangeRate = " & Str(1 / (Double.Parse(Replace(Central_Bank.Tables(1).Rows(y).Item(2).ToString, ",", "."), CultureInfo.InvariantCulture) / Central_Bank.Tables(1).Rows(y).Item(3))) & _
                             "  WHERE ID = " & Currency_From_Pro.Tables(0).Rows(i).Item(0).ToString & ""
                             GlobalData.WHPro.dbApp.ExecuteNonQuery(sql)
                         End If
@@ -520,11 +520,11 @@ Public Class WarehouseProGetCurrencyRates
                 For i As Integer = 1 To Currency_From_Pro.Tables(0).Rows.Count - 1
                     For y As Integer = 0 To Central_Bank.Tables(1).Rows.Count - 1
                         If Currency_From_Pro.Tables(0).Rows(i).Item(1) = Central_Bank.Tables(1).Rows(y).Item(1) Then
-                            If CDbl(GlobalData.WHPro.dbApp.ExecuteScalar("SELECT ExchangeRate FROM currencies WHERE ID=" & Currency_From_Pro.Tables(0).Rows(i).Item(0))) <> (Central_Bank.Tables(1).Rows(y).Item(2) / Central_Bank.Tables(1).Rows(y).Item(3)) Then
-                                sql1 = "INSERT INTO currencieshistory (CurrencyID,ExchangeRate,[Date],UserID) VALUES (" & Currency_From_Pro.Tables(0).Rows(i).Item(0) & "," & (CDbl(Replace(Central_Bank.Tables(1).Rows(y).Item(2).ToString, ",", ".")) / Central_Bank.Tables(1).Rows(y).Item(3)) & ",'" & Format(Now(), "dd.MM.yyyy") & "',1)"
+                            If CDbl(GlobalData.WHPro.dbApp.ExecuteScalar("SELECT ExchangeRate FROM currencies WHERE ID=" & Currency_From_Pro.Tables(0).Rows(i).Item(0))) <> (Double.Parse(Replace(Central_Bank.Tables(1).Rows(y).Item(2).ToString, ",", "."), CultureInfo.InvariantCulture) / Central_Bank.Tables(1).Rows(y).Item(3)) Then
+                                sql1 = "INSERT INTO currencieshistory (CurrencyID,ExchangeRate,[Date],UserID) VALUES (" & Currency_From_Pro.Tables(0).Rows(i).Item(0) & "," & Str(Double.Parse(Replace(Central_Bank.Tables(1).Rows(y).Item(2).ToString, ",", "."), CultureInfo.InvariantCulture) / Central_Bank.Tables(1).Rows(y).Item(3)) & ",'" & Format(Now(), "dd.MM.yyyy") & "',1)"
                                 GlobalData.WHPro.dbApp.ExecuteNonQuery(sql1)
                             End If
-                            sql = "UPDATE currencies SET ExchangeRate = " & (CDbl(Replace(Central_Bank.Tables(1).Rows(y).Item(2).ToString, ",", ".")) / Central_Bank.Tables(1).Rows(y).Item(3)) & _
+                            sql = "UPDATE currencies SET ExchangeRate = " & Str(Double.Parse(Replace(Central_Bank.Tables(1).Rows(y).Item(2).ToString, ",", "."), CultureInfo.InvariantCulture) / Central_Bank.Tables(1).Rows(y).Item(3)) & _
                             "  WHERE ID = " & Currency_From_Pro.Tables(0).Rows(i).Item(0).ToString & ""
                             GlobalData.WHPro.dbApp.ExecuteNonQuery(sql)
                         End If

@@ -15,6 +15,7 @@ Public Class FetchTests
     <InlineData(Country.Belarus, True, 3.2637, 0.021734, 3.5301)>
     Public Sub Automatic_WritesTheBanksRatesPerUnitAndStops(country As Country, inverse As Boolean, usd As Double, jpyPerUnit As Double, eur As Double)
         Dim server = NewServer(country)
+        CultureInfo.CurrentCulture = New CultureInfo("bg-BG") ' the host starts it on a thread that writes a decimal comma
         server.StartTypeGetData = StartTypes.Automatic
         server.BoolOption0 = inverse
         server.StartWorking()
@@ -31,10 +32,20 @@ Public Class FetchTests
         Assert.False(server.Started)
     End Sub
 
-    <Fact>
-    Public Sub Automatic_SameRatesAgain_RecordsNoHistory()
-        Dim server = NewServer(Country.Bulgaria)
+    <Theory>
+    <InlineData(Country.Bulgaria, False)>
+    <InlineData(Country.Bulgaria, True)>
+    <InlineData(Country.Russia, False)>
+    <InlineData(Country.Russia, True)>
+    <InlineData(Country.Romania, True)>
+    <InlineData(Country.Kazakhstan, True)>
+    <InlineData(Country.Moldova, False)>
+    <InlineData(Country.Moldova, True)>
+    <InlineData(Country.Belarus, True)>
+    Public Sub Automatic_SameRatesAgain_RecordsNoHistory(country As Country, inverse As Boolean)
+        Dim server = NewServer(country)
         server.StartTypeGetData = StartTypes.Automatic
+        server.BoolOption0 = inverse
         server.StartWorking()
         Dim recorded = History().Count
 
