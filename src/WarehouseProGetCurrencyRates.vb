@@ -11,6 +11,7 @@ Public Class WarehouseProGetCurrencyRates
     Private ErrorReadingFromCentralBank As String = ""
     Private ErrorWhileUpdatePro As String = ""
     Private SuccessfullUpdate As String = ""
+    Private LastTick As Date
 
 
     Sub New()
@@ -115,20 +116,24 @@ Public Class WarehouseProGetCurrencyRates
     End Sub
 
     Private Sub myTimer_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles myTimer.Elapsed
+        Dim TickTime As Date = Date.Now
         Try
 
+            ' Daily and Manual fetch at the first tick since the time set (for Daily, its next time of day after the last
+            ' tick), as a tick may skip the second of that time.
             Select Case StartTypeGetData
                 Case StartTypes.Interval
                     Call GetCurrencies()
                 Case StartTypes.Daily
-                    If Date.Now.ToString("HH:mm:ss") = TimeToGetData.ToString("HH:mm:ss") Then
+                    If LastTick.Date.AddDays(If(LastTick.TimeOfDay < TimeToGetData.TimeOfDay, 0, 1)).Add(TimeToGetData.TimeOfDay) <= TickTime Then
                         Call GetCurrencies()
                     End If
                 Case StartTypes.Manual
-                    If Date.Now.ToString("dd/MM/yyyy HH:mm:ss") = TimeToGetData.ToString("dd/MM/yyyy HH:mm:ss") Then
+                    If LastTick < TimeToGetData And TimeToGetData <= TickTime Then
                         Call GetCurrencies()
                     End If
             End Select
+            LastTick = TickTime
 
             GC.Collect()
         Catch ex As Exception
@@ -583,6 +588,7 @@ Public Class WarehouseProGetCurrencyRates
 
                     Started = True
                     WHProInit(True)
+                    LastTick = Date.Now
                     Try
                         Select Case StartTypeGetData
                             Case StartTypes.Automatic

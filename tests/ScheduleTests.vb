@@ -45,6 +45,21 @@ Public Class ScheduleTests
         Assert.True(onTime)
     End Sub
 
+    <Theory>
+    <InlineData(StartTypes.Daily)>
+    <InlineData(StartTypes.Manual)>
+    Public Sub DailyAndManual_TimeBetweenTwoTicks_StillFetches(startType As StartTypes)
+        Dim server = NewServer(Country.Russia)
+        server.StartTypeGetData = startType
+        server.StartWorking()
+        server.TimeToGetData = Date.Now ' the first tick comes a second after the start, in a later second
+
+        Dim fetched = FetchedWithin(3)
+        server.StopWorking()
+
+        Assert.True(fetched)
+    End Sub
+
     <Fact>
     Public Sub StopWorking_EndsTheSchedule()
         Dim server = NewServer(Country.Moldova)
