@@ -1,4 +1,4 @@
-' Issue 2: started with StartTypeGetData = Automatic, the server fetches the day's rates once and stops.
+' Started with StartTypeGetData = Automatic, the server fetches the day's rates once and stops.
 Public Class FetchTests
     <Theory>
     <InlineData(Country.Bulgaria, False, 1.7893, 0.0115, 1.95583)>

@@ -1,4 +1,4 @@
-' Issue 3: the Interval, Daily and Manual starts fetch on the server's timer, StopWorking ends them, and the UI
+' The Interval, Daily and Manual starts fetch on the server's timer, StopWorking ends them, and the UI
 ' language picks the messages and the label of the 1/x option.
 Public Class ScheduleTests
     <Fact>
