@@ -4,7 +4,7 @@ Imports TelbebexUtilityCenter
 Public Class WarehouseProGetCurrencyRates
     Inherits DeviceServer
     Public Const SERVER_TYPE_NAME As String = "WarehousePro Get Currency Rates"
-    Private Shared defString As Encoding
+    Private Shared defEncoding As Encoding
     Private WithEvents myTimer As New Timers.Timer
     Private Culture As String = ""
     Private Errormsg As String = ""
@@ -581,7 +581,7 @@ Public Class WarehouseProGetCurrencyRates
     Public Overrides Sub StartWorking()
         Try
             MyBase.StartWorking()
-            defString = System.Text.Encoding.GetEncoding(GlobalData.EncodingDictionary(ServerEncoding))
+            defEncoding = System.Text.Encoding.GetEncoding(GlobalData.EncodingDictionary(ServerEncoding))
 
             Try
                 If Not Started Then
