@@ -548,7 +548,6 @@ Public Class WarehouseProGetCurrencyRates
         Try
             Me.myTimer.Stop()
             Me.ServerActiveState = 1
-            Dim dbt As Integer = CInt(GlobalData.WHPro.dbApp.DatabaseType)
 
             Select Case GlobalData.WHPro.config.Country
                 Case Common.Constants.Country.Bulgaria

@@ -4,8 +4,6 @@
 Public Class DbApp
     Private ReadOnly connectionString As String
 
-    Public ReadOnly Property DatabaseType As DatabaseTypes = DatabaseTypes.SQLite
-
     Sub New(databaseFile As String)
         Dim isNew = Not File.Exists(databaseFile)
         connectionString = New SqliteConnectionStringBuilder With {.DataSource = databaseFile}.ToString

@@ -39,7 +39,3 @@ Namespace Common
         End Enum
     End Class
 End Namespace
-
-Public Enum DatabaseTypes
-    SQLite
-End Enum
