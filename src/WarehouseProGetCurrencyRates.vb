@@ -381,7 +381,7 @@ Public Class WarehouseProGetCurrencyRates
 
                             End If
 
-                            sql = "UPDATE currencies SET ExchangeRate = " & Str(1 / CDbl(Double.Parse(Central_Bank.Tables(3).Rows(y).Item(2).ToString, CultureInfo.InvariantCulture) / Multiplier)) & _
+                            sql = "UPDATE currencies SET ExchangeRate = " & Str(1 / (Double.Parse(Central_Bank.Tables(3).Rows(y).Item(2).ToString, CultureInfo.InvariantCulture) / Multiplier)) & _
                             "  WHERE ID = " & Currency_From_Pro.Tables(0).Rows(i).Item(0).ToString & ""
                             GlobalData.WHPro.dbApp.ExecuteNonQuery(sql)
                         End If
@@ -409,7 +409,7 @@ Public Class WarehouseProGetCurrencyRates
 
                             End If
 
-                            sql = "UPDATE currencies SET ExchangeRate = " & Str(CDbl(Double.Parse(Central_Bank.Tables(3).Rows(y).Item(2).ToString, CultureInfo.InvariantCulture) / Multiplier)) & _
+                            sql = "UPDATE currencies SET ExchangeRate = " & Str(Double.Parse(Central_Bank.Tables(3).Rows(y).Item(2).ToString, CultureInfo.InvariantCulture) / Multiplier) & _
                             "  WHERE ID = " & Currency_From_Pro.Tables(0).Rows(i).Item(0).ToString & ""
                             GlobalData.WHPro.dbApp.ExecuteNonQuery(sql)
                         End If
